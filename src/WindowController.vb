@@ -73,7 +73,7 @@ Public Class WindowController
     ''' </summary>
     Public Function GetScreenFromDeviceName(deviceName As String) As Screen
         If Not String.IsNullOrWhiteSpace(deviceName) Then
-            For Each screen In Screen.AllScreens
+            For Each screen As Screen In Screen.AllScreens
                 If screen.DeviceName = deviceName Then
                     Return screen
                 End If
