@@ -57,7 +57,8 @@ intptr_t GetForegroundWindow(void) {
     int revert;
     if (!dpy) return 0;
     XGetInputFocus(dpy, &focus, &revert);
-    return (focus == None || focus == PointerRoot) ? 0 : (intptr_t)focus;
+    /* The root window holds the focus when no application window does. */
+    return (focus == None || focus == PointerRoot || focus == DefaultRootWindow(dpy)) ? 0 : (intptr_t)focus;
 }
 
 int GetWindowRect(intptr_t hwnd, RECT *rect) {
@@ -80,13 +81,14 @@ int GetWindowRect(intptr_t hwnd, RECT *rect) {
     return 1;
 }
 
-/* dwTime is the tick of the last input on the clock of Mono's Environment.TickCount. */
+/* dwTime is the tick of the last input on the clock of Mono's Environment.TickCount, which reads
+ * CLOCK_MONOTONIC_COARSE (the finer CLOCK_MONOTONIC runs a few ms ahead of it). */
 int GetLastInputInfo(LASTINPUTINFO *info) {
     Display *dpy = display();
     XScreenSaverInfo saver;
     struct timespec now;
     if (!dpy || !XScreenSaverQueryInfo(dpy, DefaultRootWindow(dpy), &saver)) return 0;
-    clock_gettime(CLOCK_MONOTONIC, &now);
+    clock_gettime(CLOCK_MONOTONIC_COARSE, &now);
     uint64_t nowMs = (uint64_t)now.tv_sec * 1000 + (uint64_t)now.tv_nsec / 1000000;
     info->dwTime = (uint32_t)(nowMs - saver.idle);
     return 1;
