@@ -16,7 +16,7 @@ Public Class BigStretch
     Friend ReadOnly Settings As AppSettings
     Private ReadOnly _window As WindowController
     Private ReadOnly _alive As New AliveTracker()
-    Private ReadOnly _escalation As EscalationEngine
+    Friend ReadOnly Escalation As EscalationEngine
     Private ReadOnly _intensive As IntensiveUseTracker
     Private ReadOnly _tips As StretchTips
     Private ReadOnly _audio As New AudioController()
@@ -77,7 +77,7 @@ Public Class BigStretch
     Public Sub New(settings As AppSettings)
         Me.Settings = settings
         _window = New WindowController(Me, settings)
-        _escalation = New EscalationEngine(settings.FrequencyMs, settings.MicroBreakTimeMs, settings,
+        Escalation = New EscalationEngine(settings.FrequencyMs, settings.MicroBreakTimeMs, settings,
                                            Function() IdleTracker.IdleTimeMs,
                                            AddressOf FullscreenDetector.IsForegroundFullscreen, _alive)
         _intensive = New IntensiveUseTracker(settings)
@@ -119,8 +119,8 @@ Public Class BigStretch
         If Settings.Disabled Then Return
 
         If Settings.EscalationModeOn Then
-            Dim before = _escalation.Level
-            Dim level = _escalation.Update()
+            Dim before = Escalation.Level
+            Dim level = Escalation.Update()
             If level >= EscalationLevel.Soft AndAlso before < EscalationLevel.Soft Then
                 NativeMethods.FlashTaskbar(Handle)
                 _audio.PlayNotification(SoundFile(), Settings.Volume)
@@ -172,7 +172,7 @@ Public Class BigStretch
 
         If outcome = BreakOutcome.Completed Then
             _alive.ConfirmAlive("break completed")
-            _escalation.ObeyedBreak()
+            Escalation.ObeyedBreak()
             _intensive.Reset()
             If Settings.SoundEndBreak Then _audio.PlaySound(SoundFile(), Settings.Volume)
         End If
@@ -195,7 +195,7 @@ Public Class BigStretch
     Friend Sub SaveClicked(sender As Object, e As EventArgs) Handles _saveButton.Click
         Settings.Normalize()
         SaveSettings(Settings)
-        _escalation.UpdateSettings(Settings)
+        Escalation.UpdateSettings(Settings)
         _intensive.UpdateSettings(Settings)
         _window.UpdateSettings(Settings)
         _tips.SetSource(TipSource())
