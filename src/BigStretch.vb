@@ -39,9 +39,8 @@ Public Class BigStretch
     Public Shared Sub Main(args As String())
         If args.Contains("/debug", StringComparer.OrdinalIgnoreCase) Then
             debugMode = True
-            Directory.CreateDirectory(Path.GetDirectoryName(SettingsPath()))
-            Dim logFile = Path.Combine(Path.GetDirectoryName(SettingsPath()), "BigStretch.log")
-            BSRLogger.SetExternalWriter(New StreamWriter(logFile, True) With {.AutoFlush = True})
+            Dim folder = Directory.CreateDirectory(Path.GetDirectoryName(SettingsPath())).FullName
+            BSRLogger.SetExternalWriter(New StreamWriter(Path.Combine(folder, "BigStretch.log"), True) With {.AutoFlush = True})
         End If
         Application.EnableVisualStyles()
         Application.Run(New BigStretch(LoadSettings()))

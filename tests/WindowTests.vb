@@ -35,6 +35,23 @@ Public Class WindowTests
     End Sub
 
     <Fact>
+    Public Sub DebugStartWritesTheLogBesideTheSettings()
+        Dim start As New ProcessStartInfo("mono", "BigStretch.exe /debug") With {
+            .UseShellExecute = False, .WorkingDirectory = AppDomain.CurrentDomain.BaseDirectory}
+        start.EnvironmentVariables("XDG_CONFIG_HOME") = _folder
+        Dim log = Path.Combine(_folder, "BigStretch", "BigStretch.log")
+        Using program = Process.Start(start)
+            Dim watch = Stopwatch.StartNew()
+            While Not (File.Exists(log) AndAlso File.ReadAllText(log).Contains("Engine ready")) AndAlso watch.ElapsedMilliseconds < 30000
+                Thread.Sleep(100)
+            End While
+            program.Kill()
+        End Using
+        Assert.Contains("Engine ready", File.ReadAllText(log))
+        Assert.True(File.Exists(BigStretch.SettingsPath()))
+    End Sub
+
+    <Fact>
     Public Sub BreakStartsWhenTheCountdownRunsOutAndOutcomesSetTheNext()
         Dim tips = File.ReadAllLines(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "tips.txt"))
         Using window As New BigStretch(NewSettings())
