@@ -29,7 +29,7 @@ Public Class BigStretch
     Private ReadOnly _tabs As New TabControl With {.Dock = DockStyle.Fill}
     Private ReadOnly _breakPage As New TabPage("Break")
     Friend ReadOnly TipLabel As New Label With {.Dock = DockStyle.Fill, .TextAlign = ContentAlignment.MiddleCenter}
-    Friend ReadOnly StatusLabel As New Label With {.Dock = DockStyle.Bottom}
+    Private ReadOnly _statusLabel As New Label With {.Dock = DockStyle.Bottom}
     Private WithEvents _doneButton As New Button With {.Text = "Done"}
     Private WithEvents _skipButton As New Button With {.Text = "Skip"}
     Private WithEvents _postponeButton As New Button With {.Text = "Postpone"}
@@ -87,7 +87,7 @@ Public Class BigStretch
         Size = New Size(480, 320)
         Dim buttons As New FlowLayoutPanel With {.Dock = DockStyle.Bottom, .AutoSize = True}
         buttons.Controls.AddRange({_doneButton, _skipButton, _postponeButton})
-        _breakPage.Controls.AddRange({TipLabel, StatusLabel, buttons})
+        _breakPage.Controls.AddRange({TipLabel, _statusLabel, buttons})
         Dim settingsPage As New TabPage("Settings")
         settingsPage.Controls.AddRange({New PropertyGrid With {.Dock = DockStyle.Fill, .SelectedObject = settings}, _saveButton})
         _tabs.TabPages.AddRange({_breakPage, settingsPage})
@@ -138,7 +138,7 @@ Public Class BigStretch
         If InBreak Then Return
         RemainingMs -= TICK_MS
         If _intensive.IsTooIntense() OrElse RemainingMs <= 0 Then StartBreak()
-        StatusLabel.Text = $"Next break in {TimeSpan.FromMilliseconds(Math.Max(RemainingMs, 0)):mm\:ss}"
+        _statusLabel.Text = $"Next break in {TimeSpan.FromMilliseconds(Math.Max(RemainingMs, 0)):mm\:ss}"
     End Sub
 
     Friend Sub StartBreak()
