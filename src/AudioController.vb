@@ -103,7 +103,8 @@ Public Class AudioController
             _waveOut.Play()
             _isPlaying = True
         Catch
-            RequestStop()
+            ' A device that never started raises no stopped event, so its handler releases it here.
+            OnPlaybackStopped(Nothing, Nothing)
         End Try
     End Sub
 

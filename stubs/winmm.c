@@ -7,6 +7,7 @@
 
 #define MMSYSERR_NOERROR 0
 #define MMSYSERR_INVALHANDLE 5
+#define WAVERR_BADFORMAT 32
 #define WHDR_DONE 0x1
 #define WHDR_PREPARED 0x2
 #define WHDR_INQUEUE 0x10
@@ -34,6 +35,8 @@ int waveOutOpen(Device **handle, intptr_t device, const WAVEFORMATEX *format, in
     fprintf(stderr, "winmm stand-in: waveOutOpen device=%ld tag=%u channels=%u rate=%u bits=%u flags=0x%x\n",
             (long)device, format->wFormatTag, format->nChannels, format->nSamplesPerSec,
             format->wBitsPerSample, flags);
+    /* A stereo device: a plain WAVEFORMATEX with more than two channels is refused. */
+    if (format->nChannels > 2) { *handle = NULL; return WAVERR_BADFORMAT; }
     *handle = calloc(1, sizeof(Device));
     (*handle)->volume = 0xFFFFFFFF;
     return MMSYSERR_NOERROR;

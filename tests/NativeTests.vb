@@ -55,6 +55,16 @@ Public Class NativeTests
             Assert.True(WaitFor(Function() Not audio.IsSoundPlaying(), 3000))
             Thread.Sleep(300)
             Assert.False(audio.IsSoundPlaying())
+
+            ' A file the device refuses (four channels) leaves the next sound free to play.
+            Dim surround = Path.Combine(Path.GetTempPath(), "surround.wav")
+            Using writer As New NAudio.Wave.WaveFileWriter(surround, New NAudio.Wave.WaveFormat(8000, 16, 4))
+                writer.Write(New Byte(799) {}, 0, 800)
+            End Using
+            audio.PlaySound(surround, 0.5F)
+            Assert.False(audio.IsSoundPlaying())
+            audio.PlaySound(chime, 0.5F)
+            Assert.True(audio.IsSoundPlaying())
         End Using
     End Sub
 End Class
