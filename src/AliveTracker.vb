@@ -18,8 +18,9 @@ Public Class AliveTracker
     Public Sub ConfirmAlive(Optional reason As String = "")
         Dim now As Long = Environment.TickCount
         ' Confirmations within 1000 ms of the last accepted one are ignored, so LastAliveUtc,
-        ' AwayMs and the log change at most once per second.
-        If now - _lastConfirmTick >= _minConfirmIntervalMs Then
+        ' AwayMs and the log change at most once per second. The difference is taken on 32 bits,
+        ' so it stays right when the tick counter wraps.
+        If ((now - _lastConfirmTick) And &HFFFFFFFFL) >= _minConfirmIntervalMs Then
             _lastConfirmTick = now
             _lastAliveUtc = DateTime.UtcNow
             BSRLogger.Log($"Alive confirmed | {reason} | AwayMs reset")

@@ -54,6 +54,11 @@ Public Class RulesTests
         Assert.True(confirmed > started)
         tracker.ConfirmAlive()
         Assert.Equal(confirmed, tracker.LastAliveUtc)
+
+        ' Last confirmed at the tick counter's maximum, before it wrapped past zero.
+        GetType(AliveTracker).GetField("_lastConfirmTick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(tracker, CLng(Integer.MaxValue))
+        tracker.ConfirmAlive()
+        Assert.True(tracker.LastAliveUtc > confirmed)
     End Sub
 
     <Fact>
