@@ -11,7 +11,7 @@ Public Class IntensiveUseTracker
     ''' Each call adds one 1000 ms tick when input was seen in the last second.
     ''' </summary>
     Public Function IsTooIntense() As Boolean
-        If IdleTracker.IdleTimeMs < 1000 Then
+        If IdleTracker.IdleTimeMs < TICK_MS Then
             _intensiveCounterMs += TICK_MS
         End If
 
