@@ -16,7 +16,7 @@ Public Module BSRLogger
     ''' keeps writes from different threads from interleaving.
     ''' </summary>
     Public Sub Log(message As String)
-        If BigStretch.debugMode = True Then
+        If BigStretch.debugMode Then
             Dim entry As String = $"{DateTime.Now:HH:mm:ss.fff} | {message}"
 
             SyncLock _lockObj
@@ -25,8 +25,6 @@ Public Module BSRLogger
                         _externalWriter.WriteLine(entry)
                     Catch
                     End Try
-                Else
-                    Return
                 End If
             End SyncLock
         End If
